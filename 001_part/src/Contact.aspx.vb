@@ -1,0 +1,6 @@
+Imports System.Web.UI
+
+Partial Public Class Contact
+    Inherits Page
+
+End Class
