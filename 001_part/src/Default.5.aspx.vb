@@ -22,6 +22,10 @@ Partial Class _Default
     ''' table.
     ''' </summary>
     Dim IspolYes As Boolean
+    ''' <summary>
+    ''' The user's login9.nono: Page_Load looks the user's base up in usebases with it.
+    ''' </summary>
+    Dim superuni As Decimal
 
     Dim searchtext As String
     Protected Sub SearchBase(sender As Object, e As EventArgs)

@@ -1904,4 +1904,14 @@ Partial Public Class _Default
 
     End Sub
 
+    ''' <summary>
+    ''' The connection string of that name from Web.config's connectionStrings, or Nothing when
+    ''' there is none.
+    ''' </summary>
+    Function GetConnectionStringByName(ByVal name As String) As String
+        Dim settings As ConnectionStringSettings = ConfigurationManager.ConnectionStrings(name)
+        If settings Is Nothing Then Return Nothing
+        Return settings.ConnectionString
+    End Function
+
 End Class

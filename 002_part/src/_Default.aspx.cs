@@ -271,4 +271,14 @@ public partial class _Default : System.Web.UI.Page
         Session["nini"] = 0;
         Session["pepe"] = 0;
     }
+
+    /// <summary>
+    /// The connection string of that name from Web.config's connectionStrings, or null when there
+    /// is none.
+    /// </summary>
+    protected string GetConnectionStringByName(string name)
+    {
+        System.Configuration.ConnectionStringSettings settings = System.Configuration.ConfigurationManager.ConnectionStrings[name];
+        return settings == null ? null : settings.ConnectionString;
+    }
 }
