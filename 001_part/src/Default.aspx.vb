@@ -1905,6 +1905,30 @@ Partial Public Class _Default
     End Sub
 
     ''' <summary>
+    ''' The file buttons: sends the file whose path the button shows after "Открыть файл " as a
+    ''' download.
+    ''' </summary>
+    Protected Sub OpenFile(sender As Object, e As EventArgs)
+        Dim put As String = Trim(Mid(CType(sender, Button).Text, Len("Открыть файл ") + 1))
+        Response.Clear()
+        Response.ContentType = "application/octet-stream"
+        Response.AddHeader("Content-Disposition", "attachment; filename=" & IO.Path.GetFileName(put))
+        Response.WriteFile(put)
+        Response.End()
+    End Sub
+
+    ''' <summary>
+    ''' Sorting or paging a grid stores its sort and page, which Page_Load restores after the
+    ''' redirect that opens a card.
+    ''' </summary>
+    Protected Sub GridState(sender As Object, e As EventArgs)
+        Dim grid As GridView = sender
+        Session("sese") = grid.SortExpression
+        Session("dese") = grid.SortDirection
+        Session("pepe") = grid.PageIndex + 1
+    End Sub
+
+    ''' <summary>
     ''' The connection string of that name from Web.config's connectionStrings, or Nothing when
     ''' there is none.
     ''' </summary>
