@@ -120,7 +120,7 @@
             <asp:Panel ID="Panel9" runat="server" Visible="false"><asp:Label ID="Label3" runat="server" /> <asp:Button ID="Button11" runat="server" OnClick="OpenFile" /></asp:Panel>
         </asp:Panel>
         <%-- Page_Load gives each grid its query; the one below lists nothing, for the signed-out page. --%>
-        <asp:GridView ID="GridView1" runat="server" DataSourceID="SqlDataSource1" AutoGenerateColumns="false" AllowSorting="true" AllowPaging="true" PageSize="5" OnSorted="GridState" OnPageIndexChanged="GridState">
+        <asp:GridView ID="GridView1" runat="server" DataSourceID="SqlDataSource1" AutoGenerateColumns="false" AllowSorting="true" AllowPaging="true" PageSize="5" OnSorted="GridSorted" OnPageIndexChanged="GridPaged">
             <Columns>
                 <asp:TemplateField HeaderText="Карточка"><ItemTemplate><a href='Default.aspx?id=<%# Eval("nom") %>'><%# Eval("nom") %></a></ItemTemplate></asp:TemplateField>
                 <asp:BoundField HeaderText="Номер" DataField="nmestonah" SortExpression="nmestonah" />
@@ -134,10 +134,10 @@
                 <asp:SessionParameter Name="bassa" SessionField="baas" />
                 <asp:SessionParameter Name="uusa" SessionField="uus" ConvertEmptyStringToNull="false" />
                 <asp:SessionParameter Name="adda" SessionField="aad" ConvertEmptyStringToNull="false" />
-                <asp:SessionParameter Name="serch" SessionField="serr" ConvertEmptyStringToNull="false" />
+                <asp:SessionParameter Name="serch" SessionField="serr" ConvertEmptyStringToNull="false" DefaultValue="" />
             </SelectParameters>
         </asp:SqlDataSource>
-        <asp:GridView ID="GridView2" runat="server" DataSourceID="SqlDataSource2" AutoGenerateColumns="false" AllowSorting="true" AllowPaging="true" PageSize="5" OnSorted="GridState" OnPageIndexChanged="GridState">
+        <asp:GridView ID="GridView2" runat="server" DataSourceID="SqlDataSource2" AutoGenerateColumns="false" AllowSorting="true" AllowPaging="true" PageSize="5" OnSorted="GridSorted" OnPageIndexChanged="GridPaged">
             <Columns>
                 <asp:TemplateField HeaderText="Карточка"><ItemTemplate><a href='Default.aspx?id=<%# Eval("nomis") %>'><%# Eval("nomis") %></a></ItemTemplate></asp:TemplateField>
                 <asp:BoundField HeaderText="Номер" DataField="nmestonah" SortExpression="nmestonah" />
@@ -151,10 +151,10 @@
                 <asp:SessionParameter Name="bassa" SessionField="baas" />
                 <asp:SessionParameter Name="uusa" SessionField="uus" ConvertEmptyStringToNull="false" />
                 <asp:SessionParameter Name="adda" SessionField="aad" ConvertEmptyStringToNull="false" />
-                <asp:SessionParameter Name="serch" SessionField="serr" ConvertEmptyStringToNull="false" />
+                <asp:SessionParameter Name="serch" SessionField="serr" ConvertEmptyStringToNull="false" DefaultValue="" />
             </SelectParameters>
         </asp:SqlDataSource>
-        <asp:GridView ID="GridView3" runat="server" DataSourceID="SqlDataSource3" AutoGenerateColumns="false" AllowSorting="true" AllowPaging="true" PageSize="5" OnSorted="GridState" OnPageIndexChanged="GridState">
+        <asp:GridView ID="GridView3" runat="server" DataSourceID="SqlDataSource3" AutoGenerateColumns="false" AllowSorting="true" AllowPaging="true" PageSize="5" OnSorted="GridSorted" OnPageIndexChanged="GridPaged">
             <Columns>
                 <asp:TemplateField HeaderText="Карточка"><ItemTemplate><a href='Default.aspx?id=<%# Eval("nomis") %>'><%# Eval("nomis") %></a></ItemTemplate></asp:TemplateField>
                 <asp:BoundField HeaderText="Номер" DataField="nmestonah" SortExpression="nmestonah" />
@@ -168,7 +168,7 @@
                 <asp:SessionParameter Name="bassa" SessionField="baas" />
                 <asp:SessionParameter Name="uusa" SessionField="uus" ConvertEmptyStringToNull="false" />
                 <asp:SessionParameter Name="adda" SessionField="aad" ConvertEmptyStringToNull="false" />
-                <asp:SessionParameter Name="serch" SessionField="serr" ConvertEmptyStringToNull="false" />
+                <asp:SessionParameter Name="serch" SessionField="serr" ConvertEmptyStringToNull="false" DefaultValue="" />
             </SelectParameters>
         </asp:SqlDataSource>
         </asp:Panel>

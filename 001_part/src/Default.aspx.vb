@@ -1913,19 +1913,21 @@ Partial Public Class _Default
         Response.Clear()
         Response.ContentType = "application/octet-stream"
         Response.AddHeader("Content-Disposition", "attachment; filename=" & IO.Path.GetFileName(put))
-        Response.WriteFile(put)
+        Response.WriteFile(IO.Path.GetFullPath(put))
         Response.End()
     End Sub
 
     ''' <summary>
-    ''' Sorting or paging a grid stores its sort and page, which Page_Load restores after the
-    ''' redirect that opens a card.
+    ''' Sorting a grid stores its sort, and paging it stores its page: Page_Load restores both
+    ''' after the redirect that opens a card.
     ''' </summary>
-    Protected Sub GridState(sender As Object, e As EventArgs)
-        Dim grid As GridView = sender
-        Session("sese") = grid.SortExpression
-        Session("dese") = grid.SortDirection
-        Session("pepe") = grid.PageIndex + 1
+    Protected Sub GridSorted(sender As Object, e As EventArgs)
+        Session("sese") = sender.SortExpression
+        Session("dese") = sender.SortDirection
+    End Sub
+
+    Protected Sub GridPaged(sender As Object, e As EventArgs)
+        Session("pepe") = sender.PageIndex + 1
     End Sub
 
     ''' <summary>

@@ -33,7 +33,7 @@
                 <asp:SessionParameter Name="bassa" SessionField="baas" />
                 <asp:SessionParameter Name="uusa" SessionField="usverr" ConvertEmptyStringToNull="false" />
                 <asp:SessionParameter Name="adda" SessionField="aad" ConvertEmptyStringToNull="false" />
-                <asp:SessionParameter Name="serch" SessionField="serr" ConvertEmptyStringToNull="false" />
+                <asp:SessionParameter Name="serch" SessionField="serr" ConvertEmptyStringToNull="false" DefaultValue="" />
             </SelectParameters>
         </asp:SqlDataSource>
         <asp:GridView ID="GridView2" runat="server" DataSourceID="SqlDataSource2" AutoGenerateColumns="false" Visible="false">
@@ -48,7 +48,7 @@
                 <asp:SessionParameter Name="bassa" SessionField="baas" />
                 <asp:SessionParameter Name="uusa" SessionField="usverr" ConvertEmptyStringToNull="false" />
                 <asp:SessionParameter Name="adda" SessionField="aad" ConvertEmptyStringToNull="false" />
-                <asp:SessionParameter Name="serch" SessionField="serr" ConvertEmptyStringToNull="false" />
+                <asp:SessionParameter Name="serch" SessionField="serr" ConvertEmptyStringToNull="false" DefaultValue="" />
             </SelectParameters>
         </asp:SqlDataSource>
         <asp:GridView ID="GridView3" runat="server" DataSourceID="SqlDataSource3" AutoGenerateColumns="false" Visible="false">
@@ -63,7 +63,7 @@
                 <asp:SessionParameter Name="bassa" SessionField="baas" />
                 <asp:SessionParameter Name="uusa" SessionField="usverr" ConvertEmptyStringToNull="false" />
                 <asp:SessionParameter Name="adda" SessionField="aad" ConvertEmptyStringToNull="false" />
-                <asp:SessionParameter Name="serch" SessionField="serr" ConvertEmptyStringToNull="false" />
+                <asp:SessionParameter Name="serch" SessionField="serr" ConvertEmptyStringToNull="false" DefaultValue="" />
             </SelectParameters>
         </asp:SqlDataSource>
         <asp:Panel ID="Panel3" runat="server" />
