@@ -36,7 +36,7 @@ start() {
     trap stop EXIT
     "$run/sqlserver/SqlServer" 14330 001_part/src/App_Data/schema.sql stubs/SqlServer/sample.sql > "$run/sqlserver.log" 2>&1 &
     pids+=($!)
-    MONO_IOMAP=all fastcgi-mono-server4 "/applications=/:$root/001_part/src/,/cs:$root/002_part/src/" \
+    fastcgi-mono-server4 "/applications=/:$root/001_part/src/,/cs:$root/002_part/src/" \
         /socket=tcp:127.0.0.1:9087 > "$run/fastcgi.log" 2>&1 &
     pids+=($!)
     sed -e "s#@ROOT@#$root#g" -e "s#@RUN@#$run#g" nginx.conf > "$run/nginx.conf"

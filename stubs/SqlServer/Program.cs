@@ -78,7 +78,6 @@ static class Program
             {
                 using var cmd = db.CreateCommand();
                 cmd.CommandText = TSql.Translate(sql);
-                Console.WriteLine("DEBUG " + sql.Substring(Math.Max(0, sql.Length - 60)) + " | " + string.Join(",", ps.Select(p => p.ParameterName + "=" + (p.Value is DBNull ? "NULL" : "[" + p.Value + "]"))));
                 foreach (SqliteParameter p in ps) cmd.Parameters.Add(p);
                 using SqliteDataReader reader = cmd.ExecuteReader();
                 do

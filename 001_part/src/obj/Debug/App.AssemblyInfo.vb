@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("App"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+3d6e486cf0d06206faa73a5702e46f3786cd8590"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+10385960dc1af903b9e6c82d612a45b47001a735"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("App"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("App"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 
