@@ -31,8 +31,9 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub UserWithoutARegisterCannotPickIt()
+    Public Sub UserWithoutARegisterCannotPickItAndStartsInTheBaseOfHisUnit()
         Dim visitor = SignedIn("Козлов")
+        Assert.Equal("7", visitor.Cards())
         Assert.Contains("<option value=""Исходящие"">", visitor.Page)
         Assert.DoesNotContain("Внутренние", visitor.Page)
     End Sub
