@@ -34,6 +34,7 @@ stop() {
 start() {
     mkdir -p "$run"
     trap stop EXIT
+    trap "exit 130" INT TERM
     "$run/sqlserver/SqlServer" 14330 001_part/src/App_Data/schema.sql stubs/SqlServer/sample.sql > "$run/sqlserver.log" 2>&1 &
     pids+=($!)
     fastcgi-mono-server4 "/applications=/:$root/001_part/src/,/cs:$root/002_part/src/" \
