@@ -97,7 +97,7 @@ static class Program
             if (rpc) tokens.EndRpc(0x10, count);
             else tokens.Done(0x10, 0xC1, count);
         }
-        catch (SqliteException e)
+        catch (Exception e)
         {
             tokens.Error(e.Message);
             if (rpc) tokens.EndRpc(0x02, 0);

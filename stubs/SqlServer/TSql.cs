@@ -124,7 +124,7 @@ static class TSql
             if (sql[i] == '(') depth++;
             if (sql[i] == ')' && --depth == 0) return i;
         }
-        throw new SqliteException("unbalanced parentheses", 1);
+        throw new ArgumentException("unbalanced parentheses");
     }
 
     static List<string> Arguments(string inner)
