@@ -262,8 +262,7 @@ static class Tds
                     byte[] b = r.ReadBytes(n);
                     return n switch { 1 => (long)b[0], 2 => BitConverter.ToInt16(b), 4 => BitConverter.ToInt32(b), _ => BitConverter.ToInt64(b) };
                 }
-            case 0x30: return (long)r.ReadByte();
-            case 0x32: return (long)r.ReadByte();
+            case 0x30: case 0x32: return (long)r.ReadByte();
             case 0x34: return (long)r.ReadInt16();
             case 0x38: return (long)r.ReadInt32();
             case 0x7F: return r.ReadInt64();
@@ -340,12 +339,12 @@ class Tokens
 
     public void Error(string message)
     {
-        byte[] text = Chars(message), server = Chars("stand-in");
+        const string server = "stand-in";
         w.Write((byte)0xAA);
-        w.Write((ushort)(4 + 1 + 1 + 2 + text.Length + 1 + server.Length + 1 + 4));
+        w.Write((ushort)(4 + 1 + 1 + 2 + 2 * message.Length + 1 + 2 * server.Length + 1 + 4));
         w.Write(50000); w.Write((byte)1); w.Write((byte)16);
         UsVarchar(message);
-        BVarchar("stand-in");
+        BVarchar(server);
         w.Write((byte)0);
         w.Write(1);
     }
