@@ -1918,12 +1918,13 @@ Partial Public Class _Default
     End Sub
 
     ''' <summary>
-    ''' Sorting a grid stores its sort, and paging it stores its page: Page_Load restores both
-    ''' after the redirect that opens a card.
+    ''' Sorting a grid stores its sort and, when the user sorts, the page it leaves the grid on;
+    ''' paging it stores its page: Page_Load restores both after the redirect that opens a card.
     ''' </summary>
     Protected Sub GridSorted(sender As Object, e As EventArgs)
         Session("sese") = sender.SortExpression
         Session("dese") = sender.SortDirection
+        If IsPostBack Then Session("pepe") = sender.PageIndex + 1
     End Sub
 
     Protected Sub GridPaged(sender As Object, e As EventArgs)

@@ -118,6 +118,12 @@ Public Class PageTests
     <Fact>
     Public Sub SortAndPageAreKeptAfterACard()
         Dim visitor = SignedIn("Иванов")
+        visitor.PostBack("GridView1", "Page$2")
+        Assert.Equal("1", visitor.Cards())
+        visitor.PostBack("GridView1", "Sort$tema")
+        Assert.Equal("5,2,1,4,6", visitor.Cards())
+        visitor.Open("Default.aspx?id=5")
+        Assert.Equal("5,2,1,4,6", visitor.Cards())
         visitor.PostBack("GridView1", "Sort$nmm")
         Assert.Equal("1,2,3,4,5", visitor.Cards())
         visitor.PostBack("GridView1", "Page$2")
