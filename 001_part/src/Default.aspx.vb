@@ -1612,7 +1612,7 @@ Partial Public Class _Default
 
             If DropDownList1.SelectedValue = "" Then
                 Session("nini") = 0
-                Response.Redirect("Default.aspx")
+                If Request.Url.Query <> "" Then Response.Redirect("Default.aspx")
             End If
 
             ser = Session("filter")

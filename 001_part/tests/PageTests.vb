@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The jobs of the Visual Basic page over HTTP on the sample data of stubs/SqlServer/sample.sql:
 ''' Иванов sees the whole organisation, Петров what names him or his unit in pop1 to pop5,
-''' Сидоров also the lists and person columns, Козлов has no internal register.
+''' Сидоров also the lists and person columns, Козлов has no internal register, Гость (not in login9) none.
 ''' </summary>
 Public Class PageTests
 
@@ -36,6 +36,11 @@ Public Class PageTests
         Assert.Equal("7", visitor.Cards())
         Assert.Contains("<option value=""Исходящие"">", visitor.Page)
         Assert.DoesNotContain("Внутренние", visitor.Page)
+        Dim guest = SignedIn("Гость")
+        Assert.Contains("Пользователь Гость", guest.Page)
+        Assert.Equal("", guest.Cards())
+        guest.Open("Default.aspx?id=1")
+        Assert.Null(guest.Shown("Temavx"))
     End Sub
 
     <Fact>
