@@ -7,7 +7,7 @@ Imports System.Web.UI.WebControls
 Partial Public Class _Default
     Inherits Page
 
-    Dim jurrooo As String
+    Dim orgaa As String
     Protected WithEvents DropDownList3 As DropDownList
     Protected WithEvents DropDownList2 As DropDownList
     Protected WithEvents GridView1 As GridView
@@ -29,19 +29,19 @@ Partial Public Class _Default
         Session("serr") = ""
         Session("sese") = ""
         Session("dese") = 1
-        Dim otdd As String = "не задан"
-        Dim baass As Decimal
-        Dim viv As String
-        Dim vivv As Boolean
-        Dim vivvisp As Boolean
+        Dim parent As String = "не задан"
+        Dim baas As Decimal
+        Dim adda As String
+        Dim vivas As Boolean
+        Dim vivasisp As Boolean
         ' With these True defaults, a user with no login9 row gets the widest restricted filter,
         ' never the unrestricted one.
-        vivv = True
-        vivvisp = True
-        baass = 1
+        vivas = True
+        vivasisp = True
+        baas = 1
         ' Session baas stays 1 when no rekv row has the selected name. When several rows match,
         ' the last nn read is kept.
-        Session("baas") = baass
+        Session("baas") = baas
 
         Using connection2 As New System.Data.SqlClient.SqlConnection(GetConnectionStringByName("DefaultConnection"))
             Dim command2 As New SqlCommand("SELECT parent, viv, ispolyes FROM login9 where text = @usr;", connection2)
@@ -62,9 +62,9 @@ Partial Public Class _Default
                     ' must all be non-NULL in the user's row.
                     Console.WriteLine(row.GetString(0) & vbTab & CStr(row.GetBoolean(1)) & vbTab & CStr(row.GetBoolean(2)))
                     Session("aab") = row.GetString(0)
-                    otdd = row.GetString(0)
-                    vivv = row.GetBoolean(1)
-                    vivvisp = row.GetBoolean(2)
+                    parent = row.GetString(0)
+                    vivas = row.GetBoolean(1)
+                    vivasisp = row.GetBoolean(2)
                     Session("vivas") = row.GetBoolean(1)
                     Session("vivasisp") = row.GetBoolean(2)
                 End While
@@ -75,9 +75,9 @@ Partial Public Class _Default
             ' reader unless multiple active result sets are enabled.
             reader2.Close()
             Dim command22 As New SqlCommand("SELECT text, parent FROM login9 where [key] = @key and parent = '0_' ;", connection2)
-            ' When no login9 row was found, otdd still holds its placeholder text and is sent as
+            ' When no login9 row was found, parent still holds its placeholder text and is sent as
             ' the key. With no match, Session aad is not written and keeps its earlier value.
-            command22.Parameters.AddWithValue("@key", otdd)
+            command22.Parameters.AddWithValue("@key", parent)
             Dim reader22 As SqlDataReader
 
 
@@ -88,7 +88,7 @@ Partial Public Class _Default
                     row = reader22
                     Console.WriteLine(row.GetString(0) & vbTab & row.GetString(1))
                     Session("aad") = row.GetString(0)
-                    viv = row.GetString(0)
+                    adda = row.GetString(0)
                 End While
             Else
                 Console.WriteLine("No rows found.")
@@ -122,10 +122,10 @@ Partial Public Class _Default
             ' adds the otvall lists, poluch, Otprav and Ispol. A change to one access rule has to
             ' be repeated in all four blocks.
             If DropDownList3.SelectedValue = "Все" Then
-                ' vivv False is the unrestricted view, where only the organisation filter applies.
-                ' With vivv True, vivvisp chooses between matching pop1 to pop5 alone and the
+                ' vivas False is the unrestricted view, where only the organisation filter applies.
+                ' With vivas True, vivasisp chooses between matching pop1 to pop5 alone and the
                 ' wider set that also checks each table's own name and list columns.
-                If vivv = False Then
+                If vivas = False Then
                     ' nmm keeps nmestonah only when it is numeric and holds nothing but digits,
                     ' signs and spaces, and then only its first 18 characters. Eighteen digits
                     ' always fit, because the bigint limit 9223372036854775807 has 19. Any other
@@ -138,7 +138,7 @@ Partial Public Class _Default
                     SqlDataSource2.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [is] WHERE [org]= @bassa ORDER BY nomis DESC"
                     SqlDataSource3.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vnu] WHERE [org]= @bassa ORDER BY nomis DESC"
                 Else
-                    If vivvisp = False Then
+                    If vivasisp = False Then
                         ' @adda is compared only with pop1 to pop5, while the list and name
                         ' columns are compared with @uusa alone. Every query text names @bassa,
                         ' @uusa and @adda, so rewritten queries must keep those parameter names.
@@ -159,7 +159,7 @@ Partial Public Class _Default
                 End If
             End If
             If DropDownList3.SelectedValue = "Не исполненные" Then
-                If vivv = False Then
+                If vivas = False Then
                     ' A row counts as open when dsnk0 (vx) or datisp0 (is, vnu) is an empty
                     ' string. A NULL value matches neither this test nor the <>'' test, so such
                     ' rows appear only under the all view.
@@ -167,7 +167,7 @@ Partial Public Class _Default
                     SqlDataSource2.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [is] WHERE [datisp0]='' and [org]= @bassa ORDER BY nomis DESC"
                     SqlDataSource3.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vnu] WHERE [datisp0]='' and [org]= @bassa ORDER BY nomis DESC"
                 Else
-                    If vivvisp = False Then
+                    If vivasisp = False Then
                         SqlDataSource1.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [dsnk0]='' and [org]= @bassa and ([pop1]= @uusa or [pop2]= @uusa or [pop3]= @uusa or [pop4]= @uusa or [pop5]= @uusa or [pop1]= @adda or [pop2]= @adda or [pop3]= @adda or [pop4]= @adda or [pop5]= @adda) ORDER BY nom DESC"
                         SqlDataSource2.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [is] WHERE [datisp0]='' and [org]= @bassa and ([pop1]= @uusa or [pop2]= @uusa or [pop3]= @uusa or [pop4]= @uusa or [pop5]= @uusa or [pop1]= @adda or [pop2]= @adda or [pop3]= @adda or [pop4]= @adda or [pop5]= @adda) ORDER BY nomis DESC"
                         SqlDataSource3.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vnu] WHERE [datisp0]='' and [org]= @bassa and ([pop1]= @uusa or [pop2]= @uusa or [pop3]= @uusa or [pop4]= @uusa or [pop5]= @uusa or [pop1]= @adda or [pop2]= @adda or [pop3]= @adda or [pop4]= @adda or [pop5]= @adda) ORDER BY nomis DESC"
@@ -179,14 +179,14 @@ Partial Public Class _Default
                 End If
             End If
             If DropDownList3.SelectedValue = "На контроле" Then
-                If vivv = False Then
+                If vivas = False Then
                     ' Monitored documents are flagged by ktr = 1 in vx and by kon = 1 in is and
                     ' vnu.
                     SqlDataSource1.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [ktr]=1 and [org]= @bassa ORDER BY nom DESC"
                     SqlDataSource2.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [is] WHERE [kon]=1 and [org]= @bassa ORDER BY nomis DESC"
                     SqlDataSource3.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vnu] WHERE [kon]=1 and [org]= @bassa ORDER BY nomis DESC"
                 Else
-                    If vivvisp = False Then
+                    If vivasisp = False Then
                         SqlDataSource1.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [ktr]=1 and [org]= @bassa and ([pop1]= @uusa or [pop2]= @uusa or [pop3]= @uusa or [pop4]= @uusa or [pop5]= @uusa or [pop1]= @adda or [pop2]= @adda or [pop3]= @adda or [pop4]= @adda or [pop5]= @adda) ORDER BY nom DESC"
                         SqlDataSource2.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [is] WHERE [kon]=1 and [org]= @bassa and ([pop1]= @uusa or [pop2]= @uusa or [pop3]= @uusa or [pop4]= @uusa or [pop5]= @uusa or [pop1]= @adda or [pop2]= @adda or [pop3]= @adda or [pop4]= @adda or [pop5]= @adda) ORDER BY nomis DESC"
                         SqlDataSource3.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vnu] WHERE [kon]=1 and [org]= @bassa and ([pop1]= @uusa or [pop2]= @uusa or [pop3]= @uusa or [pop4]= @uusa or [pop5]= @uusa or [pop1]= @adda or [pop2]= @adda or [pop3]= @adda or [pop4]= @adda or [pop5]= @adda) ORDER BY nomis DESC"
@@ -198,12 +198,12 @@ Partial Public Class _Default
                 End If
             End If
             If DropDownList3.SelectedValue = "Исполненные" Then
-                If vivv = False Then
+                If vivas = False Then
                     SqlDataSource1.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [dsnk0]<>'' and [org]= @bassa ORDER BY nom DESC"
                     SqlDataSource2.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [is] WHERE [datisp0]<>'' and [org]= @bassa ORDER BY nomis DESC"
                     SqlDataSource3.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vnu] WHERE [datisp0]<>'' and [org]= @bassa ORDER BY nomis DESC"
                 Else
-                    If vivvisp = False Then
+                    If vivasisp = False Then
                         SqlDataSource1.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [dsnk0]<>'' and [org]= @bassa and ([pop1]= @uusa or [pop2]= @uusa or [pop3]= @uusa or [pop4]= @uusa or [pop5]= @uusa or [pop1]= @adda or [pop2]= @adda or [pop3]= @adda or [pop4]= @adda or [pop5]= @adda) ORDER BY nom DESC"
                         SqlDataSource2.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [is] WHERE [datisp0]<>'' and [org]= @bassa and ([pop1]= @uusa or [pop2]= @uusa or [pop3]= @uusa or [pop4]= @uusa or [pop5]= @uusa or [pop1]= @adda or [pop2]= @adda or [pop3]= @adda or [pop4]= @adda or [pop5]= @adda) ORDER BY nomis DESC"
                         SqlDataSource3.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vnu] WHERE [datisp0]<>'' and [org]= @bassa and ([pop1]= @uusa or [pop2]= @uusa or [pop3]= @uusa or [pop4]= @uusa or [pop5]= @uusa or [pop1]= @adda or [pop2]= @adda or [pop3]= @adda or [pop4]= @adda or [pop5]= @adda) ORDER BY nomis DESC"
@@ -222,10 +222,10 @@ Partial Public Class _Default
         GridView2.DataBind()
         GridView3.DataBind()
         Session("organ") = "Yes"
-        ' jurrooo is a page field and lasts only for this request. Session orgaa keeps the
+        ' orgaa is a page field and lasts only for this request. Session orgaa keeps the
         ' selected organisation across postbacks.
-        jurrooo = DropDownList2.SelectedValue
-        Session("orgaa") = jurrooo
+        orgaa = DropDownList2.SelectedValue
+        Session("orgaa") = orgaa
     End Sub
 
 

@@ -16,16 +16,16 @@ Partial Class _Default
     ''' When False, every branch ignores pop1..pop5 and the user filters, so only [org] and the
     ''' phrase limit rows.
     ''' </summary>
-    Dim vivivi As Boolean
+    Dim viv As Boolean
     ''' <summary>
-    ''' Read only when vivivi is True; when set, it widens the user filter to more columns per
+    ''' Read only when viv is True; when set, it widens the user filter to more columns per
     ''' table.
     ''' </summary>
     Dim IspolYes As Boolean
     ''' <summary>
     ''' The user's login9.nono: Page_Load looks the user's base up in usebases with it.
     ''' </summary>
-    Dim superuni As Decimal
+    Dim nono As Decimal
 
     Dim searchtext As String
     Protected Sub SearchBase(sender As Object, e As EventArgs)
@@ -52,7 +52,7 @@ Partial Class _Default
         searchtext = Replace(searchtext, "DROP ", "")
         ' The session receives the stripped phrase, not the raw box text.
         Session("serr") = searchtext
-        If vivivi = False Then
+        If viv = False Then
             ' If the stripped phrase is empty, each LIKE reduces to '%%', which matches any
             ' non-NULL column, so every row of the organisation with at least one searched value
             ' is returned. Style 104 formats dates as day.month.year with a four-digit year. nmm

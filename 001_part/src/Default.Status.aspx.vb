@@ -12,21 +12,21 @@ Partial Public Class _Default
 	''' </summary>
 	Protected Sub DropDownList3_SelectedIndexChanged(sender As Object, e As EventArgs)
 
-		Dim uzel As String = "не задан"
-		Dim visa As Boolean = True
-		Dim ispol As Boolean = True
+		Dim parent As String = "не задан"
+		Dim vivas As Boolean = True
+		Dim vivasisp As Boolean = True
 		' Session("baas") is reset to 1 before the rekv lookup, so 1 remains when no rekv row
 		' matches DropDownList2's value.
-		Dim ak As Decimal = 1
+		Dim baas As Decimal = 1
 		Dim adda As String
-		Session("baas") = ak
+		Session("baas") = baas
 		Session("serr") = ""
 
 
 		Using connection As New SqlConnection(
    GetConnectionStringByName("DefaultConnection"))
 			' Looks up the signed-in user by Session("usverr"). If several rows match, the values
-			' of the last row win. If none matches, uzel stays "не задан" and visa and ispol stay
+			' of the last row win. If none matches, parent stays "не задан" and vivas and vivasisp stay
 			' True. That user then gets the widest per-user filter, not the whole organisation.
 			' GetString and GetBoolean throw on NULL, so parent, viv and ispolyes must not be
 			' NULL.
@@ -41,9 +41,9 @@ Partial Public Class _Default
 						vbTab & reader.GetBoolean(1) & vbTab & reader.GetBoolean(2))
 					'11.11.2022
 					Session("aab") = reader.GetString(0)
-					uzel = reader.GetString(0)
-					visa = reader.GetBoolean(1)
-					ispol = reader.GetBoolean(2)
+					parent = reader.GetString(0)
+					vivas = reader.GetBoolean(1)
+					vivasisp = reader.GetBoolean(2)
 
 					Session("vivas") = reader.GetBoolean(1)
 					Session("vivasisp") = reader.GetBoolean(2)
@@ -57,7 +57,7 @@ Partial Public Class _Default
 			' Session("aad") is written only when such a row exists; otherwise it keeps whatever
 			' it held before this request.
 			command = New SqlCommand("SELECT text, parent FROM login9 where [key] = @uzel and parent = '0_' ;", connection)
-			command.Parameters.AddWithValue("@uzel", uzel)
+			command.Parameters.AddWithValue("@uzel", parent)
 			reader = command.ExecuteReader()
 			If reader.HasRows Then
 
@@ -99,11 +99,11 @@ Partial Public Class _Default
 			' DropDownList3. A value matching none of them leaves all three SelectCommand
 			' properties unchanged, so renaming a list item must be mirrored here.
 			If DropDownList3.SelectedValue = "Все" Then
-				' visa = False means no per-user restriction: every row whose org equals @bassa is
+				' vivas = False means no per-user restriction: every row whose org equals @bassa is
 				' shown. @bassa, @uusa and @adda are only placeholders in the text. No values are
 				' bound in this method, so each data source must declare parameters with these
 				' names or binding fails.
-				If visa = False Then
+				If vivas = False Then
 					' nmm turns nmestonah into a bigint. ISNUMERIC alone also accepts text such as
 					' '1e5' or '$3', so the NOT LIKE test also allows only digits, signs and
 					' spaces. Any other value yields '', which CONVERT to bigint turns into 0.
@@ -113,14 +113,14 @@ Partial Public Class _Default
 					SqlDataSource2.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [is] WHERE [org]= " & "@bassa" & " ORDER BY nomis DESC"
 					SqlDataSource3.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vnu] WHERE [org]= " & "@bassa" & " ORDER BY nomis DESC"
 				Else
-					' visa = True with ispol = False narrows the rows to those where the user
+					' vivas = True with vivasisp = False narrows the rows to those where the user
 					' (@uusa) or the user's unit (@adda) stands in one of pop1..pop5.
-					If ispol = False Then
+					If vivasisp = False Then
 						SqlDataSource1.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [org]= " & "@bassa" & " and ([pop1]= " & "@uusa" & " or [pop2]= " & "@uusa" & " or [pop3]= " & "@uusa" & " or [pop4]= " & "@uusa" & " or [pop5]= " & "@uusa" & " or [pop1]= " & "@adda" & " or [pop2]= " & "@adda" & " or [pop3]= " & "@adda" & " or [pop4]= " & "@adda" & " or [pop5]= " & "@adda" & ") ORDER BY nom DESC"
 						SqlDataSource2.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [is] WHERE [org]= " & "@bassa" & " and ([pop1]= " & "@uusa" & " or [pop2]= " & "@uusa" & " or [pop3]= " & "@uusa" & " or [pop4]= " & "@uusa" & " or [pop5]= " & "@uusa" & " or [pop1]= " & "@adda" & " or [pop2]= " & "@adda" & " or [pop3]= " & "@adda" & " or [pop4]= " & "@adda" & " or [pop5]= " & "@adda" & ") ORDER BY nomis DESC"
 						SqlDataSource3.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vnu] WHERE [org]= " & "@bassa" & " and ([pop1]= " & "@uusa" & " or [pop2]= " & "@uusa" & " or [pop3]= " & "@uusa" & " or [pop4]= " & "@uusa" & " or [pop5]= " & "@uusa" & " or [pop1]= " & "@adda" & " or [pop2]= " & "@adda" & " or [pop3]= " & "@adda" & " or [pop4]= " & "@adda" & " or [pop5]= " & "@adda" & ") ORDER BY nomis DESC"
 					Else
-						' For ispol = True the otvall lists are matched by whole items. Both sides
+						' For vivasisp = True the otvall lists are matched by whole items. Both sides
 						' are wrapped as ", " + list + ",", so with otvall = 'A12, B7' and @uusa =
 						' 'B7' the test is ', A12, B7,' LIKE '%, B7,%', which matches, while @uusa
 						' = 'B' does not. Items must be separated by exactly a comma and one
@@ -141,7 +141,7 @@ Partial Public Class _Default
 
 
 			If DropDownList3.SelectedValue = "Не исполненные" Then
-				If visa = False Then
+				If vivas = False Then
 					' "Не исполненные" tests for an empty completion field: dsnk0 in vx, datisp0
 					' in is and vnu. A row where that field is NULL satisfies neither ='' nor
 					' <>'', so it appears only under "Все".
@@ -149,7 +149,7 @@ Partial Public Class _Default
 					SqlDataSource2.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [is] WHERE [datisp0]='' and [org]= " & "@bassa" & " ORDER BY nomis DESC"
 					SqlDataSource3.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vnu] WHERE [datisp0]='' and [org]= " & "@bassa" & " ORDER BY nomis DESC"
 				Else
-					If ispol = False Then
+					If vivasisp = False Then
 						SqlDataSource1.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [dsnk0]='' and [org]= " & "@bassa" & " and ([pop1]= " & "@uusa" & " or [pop2]= " & "@uusa" & " or [pop3]= " & "@uusa" & " or [pop4]= " & "@uusa" & " or [pop5]= " & "@uusa" & " or [pop1]= " & "@adda" & " or [pop2]= " & "@adda" & " or [pop3]= " & "@adda" & " or [pop4]= " & "@adda" & " or [pop5]= " & "@adda" & ") ORDER BY nom DESC"
 						SqlDataSource2.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [is] WHERE [datisp0]='' and [org]= " & "@bassa" & " and ([pop1]= " & "@uusa" & " or [pop2]= " & "@uusa" & " or [pop3]= " & "@uusa" & " or [pop4]= " & "@uusa" & " or [pop5]= " & "@uusa" & " or [pop1]= " & "@adda" & " or [pop2]= " & "@adda" & " or [pop3]= " & "@adda" & " or [pop4]= " & "@adda" & " or [pop5]= " & "@adda" & ") ORDER BY nomis DESC"
 						SqlDataSource3.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vnu] WHERE [datisp0]='' and [org]= " & "@bassa" & " and ([pop1]= " & "@uusa" & " or [pop2]= " & "@uusa" & " or [pop3]= " & "@uusa" & " or [pop4]= " & "@uusa" & " or [pop5]= " & "@uusa" & " or [pop1]= " & "@adda" & " or [pop2]= " & "@adda" & " or [pop3]= " & "@adda" & " or [pop4]= " & "@adda" & " or [pop5]= " & "@adda" & ") ORDER BY nomis DESC"
@@ -162,14 +162,14 @@ Partial Public Class _Default
 			End If
 
 			If DropDownList3.SelectedValue = "На контроле" Then
-				If visa = False Then
+				If vivas = False Then
 					' The control flag column differs by table: ktr in vx, kon in is and vnu. Only
 					' the value 1 counts.
 					SqlDataSource1.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [ktr]=1 and [org]= " & "@bassa" & " ORDER BY nom DESC"
 					SqlDataSource2.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [is] WHERE [kon]=1 and [org]= " & "@bassa" & " ORDER BY nomis DESC"
 					SqlDataSource3.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vnu] WHERE [kon]=1 and [org]= " & "@bassa" & " ORDER BY nomis DESC"
 				Else
-					If ispol = False Then
+					If vivasisp = False Then
 						SqlDataSource1.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [ktr]=1 and [org]= " & "@bassa" & " and ([pop1]= " & "@uusa" & " or [pop2]= " & "@uusa" & " or [pop3]= " & "@uusa" & " or [pop4]= " & "@uusa" & " or [pop5]= " & "@uusa" & " or [pop1]= " & "@adda" & " or [pop2]= " & "@adda" & " or [pop3]= " & "@adda" & " or [pop4]= " & "@adda" & " or [pop5]= " & "@adda" & ") ORDER BY nom DESC"
 						SqlDataSource2.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [is] WHERE [kon]=1 and [org]= " & "@bassa" & " and ([pop1]= " & "@uusa" & " or [pop2]= " & "@uusa" & " or [pop3]= " & "@uusa" & " or [pop4]= " & "@uusa" & " or [pop5]= " & "@uusa" & " or [pop1]= " & "@adda" & " or [pop2]= " & "@adda" & " or [pop3]= " & "@adda" & " or [pop4]= " & "@adda" & " or [pop5]= " & "@adda" & ") ORDER BY nomis DESC"
 						SqlDataSource3.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vnu] WHERE [kon]=1 and [org]= " & "@bassa" & " and ([pop1]= " & "@uusa" & " or [pop2]= " & "@uusa" & " or [pop3]= " & "@uusa" & " or [pop4]= " & "@uusa" & " or [pop5]= " & "@uusa" & " or [pop1]= " & "@adda" & " or [pop2]= " & "@adda" & " or [pop3]= " & "@adda" & " or [pop4]= " & "@adda" & " or [pop5]= " & "@adda" & ") ORDER BY nomis DESC"
@@ -182,12 +182,12 @@ Partial Public Class _Default
 			End If
 
 			If DropDownList3.SelectedValue = "Исполненные" Then
-				If visa = False Then
+				If vivas = False Then
 					SqlDataSource1.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [dsnk0]<>'' and [org]= " & "@bassa" & " ORDER BY nom DESC"
 					SqlDataSource2.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [is] WHERE [datisp0]<>'' and [org]= " & "@bassa" & " ORDER BY nomis DESC"
 					SqlDataSource3.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vnu] WHERE [datisp0]<>'' and [org]= " & "@bassa" & " ORDER BY nomis DESC"
 				Else
-					If ispol = False Then
+					If vivasisp = False Then
 						SqlDataSource1.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [dsnk0]<>'' and [org]= " & "@bassa" & " and ([pop1]= " & "@uusa" & " or [pop2]= " & "@uusa" & " or [pop3]= " & "@uusa" & " or [pop4]= " & "@uusa" & " or [pop5]= " & "@uusa" & " or [pop1]= " & "@adda" & " or [pop2]= " & "@adda" & " or [pop3]= " & "@adda" & " or [pop4]= " & "@adda" & " or [pop5]= " & "@adda" & ") ORDER BY nom DESC"
 						SqlDataSource2.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [is] WHERE [datisp0]<>'' and [org]= " & "@bassa" & " and ([pop1]= " & "@uusa" & " or [pop2]= " & "@uusa" & " or [pop3]= " & "@uusa" & " or [pop4]= " & "@uusa" & " or [pop5]= " & "@uusa" & " or [pop1]= " & "@adda" & " or [pop2]= " & "@adda" & " or [pop3]= " & "@adda" & " or [pop4]= " & "@adda" & " or [pop5]= " & "@adda" & ") ORDER BY nomis DESC"
 						SqlDataSource3.SelectCommand = "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dsk0, 104) AS dsk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vnu] WHERE [datisp0]<>'' and [org]= " & "@bassa" & " and ([pop1]= " & "@uusa" & " or [pop2]= " & "@uusa" & " or [pop3]= " & "@uusa" & " or [pop4]= " & "@uusa" & " or [pop5]= " & "@uusa" & " or [pop1]= " & "@adda" & " or [pop2]= " & "@adda" & " or [pop3]= " & "@adda" & " or [pop4]= " & "@adda" & " or [pop5]= " & "@adda" & ") ORDER BY nomis DESC"

@@ -6,7 +6,7 @@ Partial Public Class _Default
     Inherits System.Web.UI.Page
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim jur As String
+        Dim adda As String
         Dim baa As String
         Dim uschet As String
         Dim baas As Decimal
@@ -20,8 +20,8 @@ Partial Public Class _Default
         Dim pos1 As String = ""
         Dim pos2 As String = ""
         Dim pos3 As String = ""
-        Dim spos1 As String = "не задан"
-        vivivi = True
+        Dim parent As String = "не задан"
+        viv = True
         IspolYes = True
         Dim ispolnik As Decimal
 
@@ -59,11 +59,11 @@ Partial Public Class _Default
                         While reader.Read()
                             Console.WriteLine(reader.GetString(0) & vbTab & reader.GetBoolean(1) & vbTab & reader.GetDecimal(2) & vbTab & reader.GetBoolean(3) & vbTab & reader.GetDecimal(4))
                             Session("aab") = reader.GetString(0)
-                            spos1 = reader.GetString(0)
-                            vivivi = reader.GetBoolean(1)
+                            parent = reader.GetString(0)
+                            viv = reader.GetBoolean(1)
                             ispolnik = reader.GetDecimal(2)
                             IspolYes = reader.GetBoolean(3)
-                            superuni = reader.GetDecimal(4)
+                            nono = reader.GetDecimal(4)
                             Session("vivas") = reader.GetBoolean(1)
                             Session("vivasisp") = reader.GetBoolean(3)
                         End While
@@ -77,7 +77,7 @@ Partial Public Class _Default
                     Dim prod_bassa As String
                     Try
                         ' Create new SqlCommand object.
-                        command0 = New SqlClient.SqlCommand("SELECT nono, naim, vib, nn FROM usebases WHERE vib=1 and nono=" & Trim(Str(superuni)), connection0)
+                        command0 = New SqlClient.SqlCommand("SELECT nono, naim, vib, nn FROM usebases WHERE vib=1 and nono=" & Trim(Str(nono)), connection0)
                         ' Open connection.
                         connection0.Open()
                         ' 1. Get an instance of the SqlDataReader using ExecuteReader.
@@ -103,13 +103,13 @@ Partial Public Class _Default
                     End Try
                     ''''''''''''''''''''
                     command = New SqlClient.SqlCommand("SELECT text, parent FROM login9 where [key] = @key and parent = '0_' ;", connection)
-                    command.Parameters.AddWithValue("@key", spos1)
+                    command.Parameters.AddWithValue("@key", parent)
                     reader = command.ExecuteReader()
                     If reader.HasRows Then
                         While reader.Read()
                             Console.WriteLine(reader.GetString(0) + vbTab + reader.GetString(1))
                             Session("aad") = Trim(reader.GetString(0))
-                            jur = reader.GetString(0)
+                            adda = reader.GetString(0)
                         End While
                     Else
                         Console.WriteLine("No rows found.")
@@ -193,8 +193,8 @@ Partial Public Class _Default
                                         If Len(Trim(reader.GetString(7))) > 1 Then
                                             DropDownList2.SelectedValue = reader.GetString(7)
                                             Session("babba") = 1
-                                            jurrooo = reader.GetString(7)
-                                            Session("orgaa") = jurrooo
+                                            orgaa = reader.GetString(7)
+                                            Session("orgaa") = orgaa
                                         End If
 
                                     End If
@@ -542,7 +542,7 @@ Partial Public Class _Default
                     Session("nfnfp") = 0
                     Session("nfnfg") = 0
 
-                    If vivivi = False Then
+                    If viv = False Then
 
                         If ChastModif = "id=" Then Session("nini") = CInt(ChisloModif)
                         If ChastModif = "if=" Then Session("nfnf") = CInt(ChisloModif)
@@ -976,7 +976,7 @@ Partial Public Class _Default
                     Session("nfnf") = 0
                     Session("nfnfg") = 0
 
-                    If vivivi = False Then
+                    If viv = False Then
 
                         If ChastModif = "id=" Then Session("nini") = CInt(ChisloModif)
                         If ChastModif = "if=" Then Session("nfnf") = CInt(ChisloModif)
@@ -1369,7 +1369,7 @@ Partial Public Class _Default
                     Session("nfnfp") = 0
                     Session("nfnfg") = 0
 
-                    If vivivi = False Then
+                    If viv = False Then
 
                         If ChastModif = "id=" Then Session("nini") = CInt(ChisloModif)
                         If ChastModif = "if=" Then Session("nfnf") = CInt(ChisloModif)
@@ -1625,7 +1625,7 @@ Partial Public Class _Default
 
                 If DropDownList3.SelectedValue = "Все" Then
 
-                    If vivivi = False Then
+                    If viv = False Then
 
                         SqlDataSource1.SelectCommand =
              "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [org]= @bassa ORDER BY nom DESC"
@@ -1668,7 +1668,7 @@ Partial Public Class _Default
                 If DropDownList3.SelectedValue = "Не исполненные" Then
 
 
-                    If vivivi = False Then
+                    If viv = False Then
 
                         SqlDataSource1.SelectCommand =
              "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [dsnk0]='' and [org]= @bassa ORDER BY nom DESC"
@@ -1711,7 +1711,7 @@ Partial Public Class _Default
 
                 If DropDownList3.SelectedValue = "На контроле" Then
 
-                    If vivivi = False Then
+                    If viv = False Then
 
                         SqlDataSource1.SelectCommand =
              "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [ktr]=1 and [org]= @bassa ORDER BY nom DESC"
@@ -1753,7 +1753,7 @@ Partial Public Class _Default
                 If DropDownList3.SelectedValue = "Исполненные" Then
 
 
-                    If vivivi = False Then
+                    If viv = False Then
 
                         SqlDataSource1.SelectCommand =
              "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [dsnk0]<>'' and [org]= @bassa ORDER BY nom DESC"
@@ -1795,7 +1795,7 @@ Partial Public Class _Default
                 End If
             Else
 
-                If vivivi = False Then
+                If viv = False Then
 
                     SqlDataSource1.SelectCommand =
                      "SELECT *, CONVERT(VarChar(50), datt0, 104) AS datt, CONVERT(VarChar(50), dkk0, 104) AS dkk, CONVERT(bigint, (case when ISNUMERIC(nmestonah)=1 AND nmestonah NOT LIKE '%[^-+ 0-9]%' then SUBSTRING(nmestonah, 1, 18) else '' end) ) AS nmm FROM [vx] WHERE [org]= @bassa and ([nmestonah] LIKE '%'+@serch+'%' or [datt0] LIKE '%'+@serch+'%' or [nosit] LIKE '%'+@serch+'%' or [tip] LIKE '%'+@serch+'%' or [otpr] LIKE '%'+@serch+'%' or [datish0] LIKE '%'+@serch+'%' or [pol] LIKE '%'+@serch+'%' or [tema] LIKE '%'+@serch+'%' or [dresol0] LIKE '%'+@serch+'%' or [nashin] LIKE '%'+@serch+'%' or [nashdat0] LIKE '%'+@serch+'%' or [dsnk0] LIKE '%'+@serch+'%' or [mestonah] LIKE '%'+@serch+'%' or [dop1] LIKE '%'+@serch+'%' or [dop2] LIKE '%'+@serch+'%' or [dop3] LIKE '%'+@serch+'%' or [dop4] LIKE '%'+@serch+'%' or [dop5] LIKE '%'+@serch+'%' or [dop6] LIKE '%'+@serch+'%' or [dkk0] LIKE '%'+@serch+'%' or [otmet] LIKE '%'+@serch+'%') ORDER BY nom DESC"
