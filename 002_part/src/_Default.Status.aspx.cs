@@ -13,18 +13,18 @@ public partial class _Default : System.Web.UI.Page
     /// </summary>
     protected void DropDownList3_SelectedIndexChanged(object sender, EventArgs e)
     {
-        decimal bonb;
+        decimal baas;
         // Stays as this default text if the user lookup returns no row. The second lookup then
         // searches login9 by this text as [key].
-        string backgr = "не задан";
+        string parent = "не задан";
         // These default to true, so a user with no login9 row gets the widest query variant.
         bool vivas = true;
         bool vivasisp = true;
 
         // The rekv lookup below overwrites this default 1 only when DropDownList2's value has a
         // matching row.
-        bonb = 1;
-        Session["baas"] = bonb;
+        baas = 1;
+        Session["baas"] = baas;
         // Cleared on every filter change so no stale value from an earlier request stays in the
         // session.
         Session["serr"] = "";
@@ -46,10 +46,10 @@ public partial class _Default : System.Web.UI.Page
                 while (reader.Read())
                 {
                     Console.WriteLine(reader.GetString(0) + "\t" + reader.GetBoolean(1) + "\t" + reader.GetBoolean(2));
-                    // "aab" keeps the user's own parent value, while backgr may be replaced by the
+                    // "aab" keeps the user's own parent value, while the local parent may be replaced by the
                     // next query.
                     Session["aab"] = reader.GetString(0);
-                    backgr = reader.GetString(0);
+                    parent = reader.GetString(0);
                     vivas = reader.GetBoolean(1);
                     vivasisp = reader.GetBoolean(2);
 
@@ -66,10 +66,10 @@ public partial class _Default : System.Web.UI.Page
             reader.Close();
 
             // Resolves the user's parent to the text of a top-level row (parent = '0_') whose
-            // [key] equals that parent. If there is no such row, backgr keeps the parent value and
+            // [key] equals that parent. If there is no such row, parent keeps the user's own value and
             // "aad" is left unchanged.
             cmd = new SqlCommand("SELECT text, parent FROM login9 where [key] = @key and parent = '0_' ;", conn);
-            cmd.Parameters.AddWithValue("@key", backgr ?? "");
+            cmd.Parameters.AddWithValue("@key", parent ?? "");
             reader = cmd.ExecuteReader();
             if (reader.HasRows)
             {
@@ -77,7 +77,7 @@ public partial class _Default : System.Web.UI.Page
                 {
                     Console.WriteLine(reader.GetString(0) + "\t" + reader.GetString(1));
                     Session["aad"] = reader.GetString(0);
-                    backgr = reader.GetString(0);
+                    parent = reader.GetString(0);
                 }
             }
             else
@@ -244,7 +244,7 @@ public partial class _Default : System.Web.UI.Page
             // exception skips the grid binding and the session filter update below.
             if (conn != null)
             {
-                ((IDisposable)conn).Dispose();
+                conn.Dispose();
             }
         }
             // Binding happens after the connection is released. Each SqlDataSource opens its own

@@ -43,79 +43,79 @@ public partial class _Default : System.Web.UI.Page
         string parent = "не задан";
           Boolean vivas = true;
         Boolean vivasisp = true;
-        Decimal bzero = 1;
+        Decimal baas = 1;
         // Default for Session["baas"] in case the rekv lookup below returns no rows.
-        Session["baas"] = bzero;
-              using (SqlConnection conn000 = new SqlConnection(GetConnectionStringByName("DefaultConnection")))
+        Session["baas"] = baas;
+              using (SqlConnection conn = new SqlConnection(GetConnectionStringByName("DefaultConnection")))
             {
                 // First query: the user row from login9, looked up by login text held in session.
                 // If several rows match, the last one read wins because every loop pass overwrites
                 // the values.
-                SqlCommand cmd000 = new SqlCommand("SELECT parent, viv, ispolyes FROM login9 where text = @usverr;", conn000);
-                cmd000.Parameters.AddWithValue("@usverr", Convert.ToString(Session["usverr"]));
+                SqlCommand cmd = new SqlCommand("SELECT parent, viv, ispolyes FROM login9 where text = @usverr;", conn);
+                cmd.Parameters.AddWithValue("@usverr", Convert.ToString(Session["usverr"]));
 
-                conn000.Open();
-                SqlDataReader dr000 = cmd000.ExecuteReader();
+                conn.Open();
+                SqlDataReader reader = cmd.ExecuteReader();
 
-                if (dr000.HasRows)
+                if (reader.HasRows)
                 {
-                    while (dr000.Read())
+                    while (reader.Read())
                     {
-                        Console.WriteLine(dr000.GetString(0) + "\t" + dr000.GetBoolean(1) +"\t" + dr000.GetBoolean(2));
-                        Session["aab"] = dr000.GetString(0);
+                        Console.WriteLine(reader.GetString(0) + "\t" + reader.GetBoolean(1) +"\t" + reader.GetBoolean(2));
+                        Session["aab"] = reader.GetString(0);
                         // When no row is found, parent stays at its initial text and both flags
                         // stay true, so the widest participant filter is used further down.
-                        parent = dr000.GetString(0);vivas = dr000.GetBoolean(1);vivasisp = dr000.GetBoolean(2);
-                          Session["vivas"] = dr000.GetBoolean(1);
-                        Session["vivasisp"] = dr000.GetBoolean(2);
+                        parent = reader.GetString(0);vivas = reader.GetBoolean(1);vivasisp = reader.GetBoolean(2);
+                          Session["vivas"] = reader.GetBoolean(1);
+                        Session["vivasisp"] = reader.GetBoolean(2);
                     }
                 }
                 else
                 {
                     Console.WriteLine("No rows found.");
                 }
-                dr000.Close();
+                reader.Close();
                 // Second query: the parent record, restricted to rows whose own parent is '0_'.
                 // Its text goes to Session["aad"]; if nothing matches, Session["aad"] keeps
                 // whatever value it had before this call.
-                cmd000 = new SqlCommand("SELECT text, parent FROM login9 where [key] = @parent and parent = '0_' ;", conn000);
-                cmd000.Parameters.AddWithValue("@parent", parent);
-                dr000 = cmd000.ExecuteReader();
+                cmd = new SqlCommand("SELECT text, parent FROM login9 where [key] = @parent and parent = '0_' ;", conn);
+                cmd.Parameters.AddWithValue("@parent", parent);
+                reader = cmd.ExecuteReader();
 
-                if (dr000.HasRows)
+                if (reader.HasRows)
                 {
-                    while (dr000.Read())
+                    while (reader.Read())
                     {
-                        Console.WriteLine(dr000.GetString(0) + "\t" + dr000.GetString(1));
-                        Session["aad"] = dr000.GetString(0);
+                        Console.WriteLine(reader.GetString(0) + "\t" + reader.GetString(1));
+                        Session["aad"] = reader.GetString(0);
                     }
                 }
                 else
                 {
                     Console.WriteLine("No rows found.");
                 }
-                dr000.Close();
+                reader.Close();
                 // Third query: the numeric code of the name selected in DropDownList2.
                 // Session["baas"] was preset to 1 above, so 1 remains when the name has no row in
                 // rekv.
-                cmd000 = new SqlCommand("SELECT nn FROM rekv where naim=@naim;", conn000);
-                cmd000.Parameters.AddWithValue("@naim", DropDownList2.SelectedValue ?? "");
-                dr000 = cmd000.ExecuteReader();
+                cmd = new SqlCommand("SELECT nn FROM rekv where naim=@naim;", conn);
+                cmd.Parameters.AddWithValue("@naim", DropDownList2.SelectedValue ?? "");
+                reader = cmd.ExecuteReader();
 
-                if (dr000.HasRows)
+                if (reader.HasRows)
                 {
-                    while (dr000.Read())
+                    while (reader.Read())
                     {
-                        Console.WriteLine(dr000.GetDecimal(0));
-                        Session["baas"] = dr000.GetDecimal(0);
+                        Console.WriteLine(reader.GetDecimal(0));
+                        Session["baas"] = reader.GetDecimal(0);
                     }
                 }
                 else
                 {
                     Console.WriteLine("No rows found.");
                 }
-                dr000.Close();
-                conn000.Close();
+                reader.Close();
+                conn.Close();
             }
        
         // Each of the four status blocks has three branches: viv false gives organisation only;
