@@ -7,7 +7,6 @@ Imports System.Web.UI.WebControls
 Partial Public Class _Default
     Inherits Page
 
-    Dim orgaa As String
     Protected WithEvents DropDownList3 As DropDownList
     Protected WithEvents DropDownList2 As DropDownList
     Protected WithEvents GridView1 As GridView
@@ -31,7 +30,6 @@ Partial Public Class _Default
         Session("dese") = 1
         Dim parent As String = "не задан"
         Dim baas As Decimal
-        Dim adda As String
         Dim vivas As Boolean
         Dim vivasisp As Boolean
         ' With these True defaults, a user with no login9 row gets the widest restricted filter,
@@ -52,21 +50,19 @@ Partial Public Class _Default
             connection2.Open()
             reader2 = command2.ExecuteReader()
             If reader2.HasRows Then
-                Dim row As IDataRecord
                 ' If several login9 rows share the same text, the last row read wins. With no row,
                 ' Session aab, vivas and vivasisp are not written and keep whatever an earlier
                 ' request stored.
                 While reader2.Read()
-                    row = reader2
                     ' GetString and GetBoolean throw on a NULL column, so parent, viv and ispolyes
                     ' must all be non-NULL in the user's row.
-                    Console.WriteLine(row.GetString(0) & vbTab & CStr(row.GetBoolean(1)) & vbTab & CStr(row.GetBoolean(2)))
-                    Session("aab") = row.GetString(0)
-                    parent = row.GetString(0)
-                    vivas = row.GetBoolean(1)
-                    vivasisp = row.GetBoolean(2)
-                    Session("vivas") = row.GetBoolean(1)
-                    Session("vivasisp") = row.GetBoolean(2)
+                    Console.WriteLine(reader2.GetString(0) & vbTab & reader2.GetBoolean(1) & vbTab & reader2.GetBoolean(2))
+                    Session("aab") = reader2.GetString(0)
+                    parent = reader2.GetString(0)
+                    vivas = reader2.GetBoolean(1)
+                    vivasisp = reader2.GetBoolean(2)
+                    Session("vivas") = reader2.GetBoolean(1)
+                    Session("vivasisp") = reader2.GetBoolean(2)
                 End While
             Else
                 Console.WriteLine("No rows found.")
@@ -83,12 +79,9 @@ Partial Public Class _Default
 
             reader22 = command22.ExecuteReader()
             If reader22.HasRows Then
-                Dim row As IDataRecord
                 While reader22.Read()
-                    row = reader22
-                    Console.WriteLine(row.GetString(0) & vbTab & row.GetString(1))
-                    Session("aad") = row.GetString(0)
-                    adda = row.GetString(0)
+                    Console.WriteLine(reader22.GetString(0) & vbTab & reader22.GetString(1))
+                    Session("aad") = reader22.GetString(0)
                 End While
             Else
                 Console.WriteLine("No rows found.")
@@ -104,11 +97,9 @@ Partial Public Class _Default
 
             reader22v = command22v.ExecuteReader()
             If reader22v.HasRows Then
-                Dim row As IDataRecord
                 While reader22v.Read()
-                    row = reader22v
-                    Console.WriteLine(row.GetDecimal(0))
-                    Session("baas") = row.GetDecimal(0)
+                    Console.WriteLine(reader22v.GetDecimal(0))
+                    Session("baas") = reader22v.GetDecimal(0)
                 End While
             Else
                 Console.WriteLine("No rows found.")
@@ -222,10 +213,8 @@ Partial Public Class _Default
         GridView2.DataBind()
         GridView3.DataBind()
         Session("organ") = "Yes"
-        ' orgaa is a page field and lasts only for this request. Session orgaa keeps the
-        ' selected organisation across postbacks.
-        orgaa = DropDownList2.SelectedValue
-        Session("orgaa") = orgaa
+        ' Session orgaa keeps the selected organisation across postbacks.
+        Session("orgaa") = DropDownList2.SelectedValue
     End Sub
 
 

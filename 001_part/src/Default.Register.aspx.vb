@@ -46,7 +46,6 @@ Partial Public Class _Default
         Panel5.Visible = False
         Panel6.Visible = False
         Dim baas As Decimal
-        Dim adda As String
         ' If no login9 row matches the user, this default stays in place and is passed as @key to
         ' the second lookup.
         Dim parent As String = "не задан"
@@ -95,7 +94,6 @@ Partial Public Class _Default
                 While reader1.Read()
                     Console.WriteLine(reader1.GetString(0) & vbTab & reader1.GetString(1))
                     Session("aad") = reader1.GetString(0)
-                    adda = reader1.GetString(0)
                 End While
             Else
                 Console.WriteLine("No rows found.")

@@ -18,7 +18,6 @@ Partial Public Class _Default
 		' Session("baas") is reset to 1 before the rekv lookup, so 1 remains when no rekv row
 		' matches DropDownList2's value.
 		Dim baas As Decimal = 1
-		Dim adda As String
 		Session("baas") = baas
 		Session("serr") = ""
 
@@ -66,7 +65,6 @@ Partial Public Class _Default
 						& vbTab & reader.GetString(1))
 					'11.11.2022
 					Session("aad") = reader.GetString(0)
-					adda = reader.GetString(0)
 
 
 				End While
@@ -209,7 +207,7 @@ Partial Public Class _Default
 
 		' The chosen status is stored only after binding. If binding throws, Session("filter")
 		' keeps the previous choice.
-		Session("filter") = CStr(DropDownList3.SelectedValue)
+		Session("filter") = DropDownList3.SelectedValue
 
 	End Sub
 

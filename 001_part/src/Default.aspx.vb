@@ -6,8 +6,6 @@ Partial Public Class _Default
     Inherits System.Web.UI.Page
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim adda As String
-        Dim baa As String
         Dim uschet As String
         Dim baas As Decimal
 
@@ -73,22 +71,17 @@ Partial Public Class _Default
                     reader.Close()
                     '''''''''''''''''''''''''''
                     connection0 = New SqlClient.SqlConnection(GetConnectionStringByName("DefaultConnection"))
-                    Dim cells As Decimal
-                    Dim prod_bassa As String
                     Try
                         ' Create new SqlCommand object.
                         command0 = New SqlClient.SqlCommand("SELECT nono, naim, vib, nn FROM usebases WHERE vib=1 and nono=" & Trim(Str(nono)), connection0)
                         ' Open connection.
                         connection0.Open()
                         ' 1. Get an instance of the SqlDataReader using ExecuteReader.
-                        cells = 0
                         reader0 = command0.ExecuteReader()
                         ' 2. Print out read values of each row.
                         If reader0.HasRows Then
                             While reader0.Read()
                                 Console.WriteLine(reader0.GetDecimal(0) & vbTab & reader0.GetString(1) & vbTab & reader0.GetBoolean(2) & vbTab & reader0.GetDecimal(3))
-                                prod_bassa = reader0.GetString(1)
-                                baa = reader0.GetDecimal(3)
                                 baas = reader0.GetDecimal(3)
                                 Session("baas") = baas
                             End While
@@ -109,7 +102,6 @@ Partial Public Class _Default
                         While reader.Read()
                             Console.WriteLine(reader.GetString(0) + vbTab + reader.GetString(1))
                             Session("aad") = Trim(reader.GetString(0))
-                            adda = reader.GetString(0)
                         End While
                     Else
                         Console.WriteLine("No rows found.")
@@ -193,8 +185,7 @@ Partial Public Class _Default
                                         If Len(Trim(reader.GetString(7))) > 1 Then
                                             DropDownList2.SelectedValue = reader.GetString(7)
                                             Session("babba") = 1
-                                            orgaa = reader.GetString(7)
-                                            Session("orgaa") = orgaa
+                                            Session("orgaa") = reader.GetString(7)
                                         End If
 
                                     End If
@@ -266,7 +257,7 @@ Partial Public Class _Default
             Dim instrPos As Integer
             Dim ChisloModif As String
             Dim ChastModif As String
-            url = Request.Url.AbsoluteUri.ToString
+            url = Request.Url.AbsoluteUri
 
             instrPos = InStrRev(url, "=")
             ChisloModif = Right(url, Len(url) - instrPos)
@@ -444,7 +435,7 @@ Partial Public Class _Default
 
 
                 ''''''''''''''''''''''''''''''
-                If Microsoft.VisualBasic.Right(Request.Url.AbsoluteUri.ToString, 4) = "aspx" Then
+                If Microsoft.VisualBasic.Right(Request.Url.AbsoluteUri, 4) = "aspx" Then
 
                     If Session("nini") > 0 Then
 
@@ -865,7 +856,7 @@ Partial Public Class _Default
                 End If
 
                 ''''''''''''''''''''''''''''
-                If Microsoft.VisualBasic.Right(Request.Url.AbsoluteUri.ToString, 4) = "aspx" Then
+                If Microsoft.VisualBasic.Right(Request.Url.AbsoluteUri, 4) = "aspx" Then
 
                     If Session("nini") > 0 Then
 
@@ -1276,7 +1267,7 @@ Partial Public Class _Default
                 End If
 
                 ''''''''''''''''''''''''''''''
-                If Microsoft.VisualBasic.Right(Request.Url.AbsoluteUri.ToString, 4) = "aspx" Then
+                If Microsoft.VisualBasic.Right(Request.Url.AbsoluteUri, 4) = "aspx" Then
 
                     If Session("nini") > 0 Then
 

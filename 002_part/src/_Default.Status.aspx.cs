@@ -46,8 +46,6 @@ public partial class _Default : System.Web.UI.Page
                 while (reader.Read())
                 {
                     Console.WriteLine(reader.GetString(0) + "\t" + reader.GetBoolean(1) + "\t" + reader.GetBoolean(2));
-                    // "aab" keeps the user's own parent value, while the local parent may be replaced by the
-                    // next query.
                     Session["aab"] = reader.GetString(0);
                     parent = reader.GetString(0);
                     vivas = reader.GetBoolean(1);
@@ -66,8 +64,7 @@ public partial class _Default : System.Web.UI.Page
             reader.Close();
 
             // Resolves the user's parent to the text of a top-level row (parent = '0_') whose
-            // [key] equals that parent. If there is no such row, parent keeps the user's own value and
-            // "aad" is left unchanged.
+            // [key] equals that parent. If there is no such row, "aad" is left unchanged.
             cmd = new SqlCommand("SELECT text, parent FROM login9 where [key] = @key and parent = '0_' ;", conn);
             cmd.Parameters.AddWithValue("@key", parent ?? "");
             reader = cmd.ExecuteReader();
@@ -77,7 +74,6 @@ public partial class _Default : System.Web.UI.Page
                 {
                     Console.WriteLine(reader.GetString(0) + "\t" + reader.GetString(1));
                     Session["aad"] = reader.GetString(0);
-                    parent = reader.GetString(0);
                 }
             }
             else
