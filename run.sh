@@ -11,10 +11,10 @@ pids=()
 build() {
     dotnet build stubs/SqlServer -o "$run/sqlserver" -nologo -v q
     dotnet build stubs/SignIn -nologo -v q
-    dotnet build 001_part/src -nologo -v q
-    dotnet build 002_part/src -nologo -v q
-    cp stubs/SignIn/bin/SignIn.dll 001_part/src/bin/
-    cp stubs/SignIn/bin/SignIn.dll 002_part/src/bin/
+    dotnet build VisualBasic/src -nologo -v q
+    dotnet build CSharp/src -nologo -v q
+    cp stubs/SignIn/bin/SignIn.dll VisualBasic/src/bin/
+    cp stubs/SignIn/bin/SignIn.dll CSharp/src/bin/
 }
 
 wait_port() {
@@ -35,9 +35,9 @@ start() {
     mkdir -p "$run"
     trap stop EXIT
     trap "exit 130" INT TERM
-    "$run/sqlserver/SqlServer" 14330 001_part/src/App_Data/schema.sql stubs/SqlServer/sample.sql > "$run/sqlserver.log" 2>&1 &
+    "$run/sqlserver/SqlServer" 14330 VisualBasic/src/App_Data/schema.sql stubs/SqlServer/sample.sql > "$run/sqlserver.log" 2>&1 &
     pids+=($!)
-    fastcgi-mono-server4 "/applications=/:$root/001_part/src/,/cs:$root/002_part/src/" \
+    fastcgi-mono-server4 "/applications=/:$root/VisualBasic/src/,/cs:$root/CSharp/src/" \
         /socket=tcp:127.0.0.1:9087 > "$run/fastcgi.log" 2>&1 &
     pids+=($!)
     sed -e "s#@ROOT@#$root#g" -e "s#@RUN@#$run#g" nginx.conf > "$run/nginx.conf"
@@ -58,7 +58,7 @@ case "${1:-}" in
     test)
         start
         status=0
-        for tests in 001_part/tests 002_part/tests; do
+        for tests in VisualBasic/tests CSharp/tests; do
             if [ -d "$tests" ]; then dotnet test "$tests" -nologo || status=1; fi
         done
         exit $status
